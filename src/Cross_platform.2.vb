@@ -302,7 +302,7 @@ Partial Module Cross_platform
             ToDoUpdReg()
         End If
         ' The start call is reached on every path that does not throw.
-        CyledexStart_withTryCatch()
+        KodeksStart_withTryCatch()
         Dim URLSettingsLogs As String = ""
         If Not String.IsNullOrWhiteSpace(_Settings.KServerURL) Then
             Sleep(3)

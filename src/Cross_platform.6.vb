@@ -302,7 +302,7 @@ Partial Module Cross_platform
                         ' zero, and is skipped once _connCtrl.IsValidDB is set; a resumed chunk
                         ' starts mid-file and has no header.
                         If localLen = 0 AndAlso Not _connCtrl.IsValidDB Then
-                            ftUN = ASCII.GetString(buffer)
+                            ftUN = Encoding.ASCII.GetString(buffer)
                             If ftUN.StartsWith("DB") Then
                                 ' Bytes 33 (low) and 34 (high) of the header form a 16-bit number
                                 ' that is compared with tom.UpdateName; e.g. byte 33 = 16 and byte
