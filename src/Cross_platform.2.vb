@@ -292,6 +292,8 @@ Partial Module Cross_platform
                     SendNotify(iRPlace, "", False)
                 End Try
             End If
+        ElseIf iRPlace = ListiРlace.Moving Then
+            iRPlace = ListiРlace.Succsess
         End If
         If iRPlace = ListiРlace.Succsess Then
             CyledexStop_withTryCatch()
