@@ -82,7 +82,7 @@ Module UpdateService
 
     Private Sub Handle(context As HttpListenerContext)
         Dim request As HttpListenerRequest = context.Request, response As HttpListenerResponse = context.Response
-        Console.WriteLine($"{request.HttpMethod} {request.Url} {request.Headers("Range")}")
+        Console.WriteLine($"{request.HttpMethod} {request.RawUrl} {request.Headers("Range")}")
         Try
             Dim cfg As Dictionary(Of String, String) = Settings()
             Dim q As Specialized.NameValueCollection = request.QueryString
