@@ -113,7 +113,7 @@ Module Program
         SyncLock _objLock
             Dim line As String = $"{Date.Now:dd.MM.yyyy HH:mm:ss} {text}"
             If toFile Then File.AppendAllText(_logFile, line & Environment.NewLine)
-            If toConsole Then Console.WriteLine(text)
+            If toConsole Then Console.WriteLine(If(_isGUI, vbCr & text.PadRight(79), text))
             If toServer Then _logSrv &= line & Environment.NewLine
         End SyncLock
     End Sub
@@ -124,7 +124,7 @@ Module Program
         If Not String.IsNullOrEmpty(progress.ProgressFileName) Then
             text = $"{progress.ProgressFileName}: {progress.ProgressAmount}%, {progress.Speed} Мбит/с, осталось {progress.ResidueTime}"
         End If
-        Console.Write(vbCr & text.PadRight(79) & vbCr)
+        Console.Write(vbCr & text.PadRight(79))
     End Sub
 
     Friend Function IsLocalPath(path As String) As Boolean
