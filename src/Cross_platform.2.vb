@@ -286,7 +286,7 @@ Partial Module Cross_platform
                     ' Succsess is set only after every temp volume is moved. The first failure
                     ' sets notMoving and sends a notification at once.
                     iRPlace = ListiРlace.Succsess
-                Catch ex As Exception
+                Catch ex As Exception When Not TypeOf ex Is OperationCanceledException
                     AddToLog("ВНИМАНИЕ! Не удалось переместить новые тома в рабочую папку. " & ex.Message, True, True, True)
                     iRPlace = ListiРlace.notMoving
                     SendNotify(iRPlace, "", False)

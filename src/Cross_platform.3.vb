@@ -361,7 +361,7 @@ Partial Module Cross_platform
 
     Friend Sub ToDoKSLog()
         AddToLog("Проверка задач.", True, True, True)
-        Dim result = ""
+        Dim result = "", td As String = Nothing
         Try
             Using wc = New Net.WebClient With {
                 .Proxy = _proxy,
@@ -392,7 +392,7 @@ Partial Module Cross_platform
                 Dim tp = Path.Combine(_Settings.PathToPK, "logs")
                 If Not Directory.Exists(tp) Then Throw New Exception("По указанному пути отсутствует папка logs.")
                 ' A fresh GUID folder per run keeps copies from separate runs apart.
-                Dim td = Path.Combine(_appDirectory, "Temp", Guid.NewGuid.ToString)
+                td = Path.Combine(_appDirectory, "Temp", Guid.NewGuid.ToString)
                 Directory.CreateDirectory(td)
                 Dim resC = 0
                 CopyAll_DateFrom(tp, td, toDo.Description, resC)
@@ -414,6 +414,7 @@ Partial Module Cross_platform
                 End Using
             Catch ex As Exception
                 AddToLog("Внимание! Не удалось выполнить задачу. " & ex.Message, True, True, True)
+                If Directory.Exists(td) Then Directory.Delete(td, True)
                 ' Any failure after the task was parsed is reported back with its message, and the
                 ' task is not closed.
                 FailToDo_Try(toDo.Id, ex.Message)

@@ -265,10 +265,10 @@ Partial Module Cross_platform
         End Try
         Try
             For Each line As String In File.ReadLines(pathToFile)
-                ' This is a case-insensitive prefix test on the trimmed line. An existing "portal
-                ' = x" counts as "port" already present, so nothing is appended. A commented-out
-                ' "#port" does not count, because it starts with "#".
-                If line.ToUpper.Trim.StartsWith(paramUpper) Then Exit Sub
+                ' This is a case-insensitive test of the key before "=" on the line. An existing
+                ' "portal = x" does not count as "port". A commented-out "#port" does not count,
+                ' because it starts with "#".
+                If line.Split("="c)(0).Trim.ToUpper = paramUpper Then Exit Sub
             Next
             Using sw As New StreamWriter(pathToFile, True, System.Text.Encoding.UTF8)
                 sw.WriteLine()
@@ -303,9 +303,8 @@ Partial Module Cross_platform
             Dim stringValue As String = strings.GetValue(index)
             Dim eq As Integer = stringValue.IndexOf("=", 0)
             ' A line found commented out is always rewritten, even when its value already matches,
-            ' so the key becomes active. The "#" check is on the raw line, so after leading spaces
-            ' it is not seen and only a changed value causes the rewrite.
-            If Not stringValue.Substring(eq + 1).Trim = iv.Value OrElse stringValue.StartsWith("#") Then
+            ' so the key becomes active, also after leading spaces.
+            If Not stringValue.Substring(eq + 1).Trim = iv.Value OrElse stringValue.TrimStart.StartsWith("#") Then
                 ' The rewritten line loses its indentation, its spacing and anything after the
                 ' value. For example, key "port" with value "8080" becomes "port = 8080".
                 strings.SetValue($"{iv.Key} = {iv.Value}", index)
@@ -333,7 +332,7 @@ Partial Module Cross_platform
             End If
             Dim stringValue As String = strings.GetValue(index)
             Dim eq As Integer = stringValue.IndexOf("=", 0)
-            If Not stringValue.Substring(eq + 1).Trim = kvp.Value.Trim OrElse stringValue.StartsWith("#") Then
+            If Not stringValue.Substring(eq + 1).Trim = kvp.Value.Trim OrElse stringValue.TrimStart.StartsWith("#") Then
                 strings.SetValue($"{key} = {kvp.Value.Trim}", index)
                 flagUpd = True
             End If
@@ -360,7 +359,7 @@ Partial Module Cross_platform
             End If
             Dim stringValue As String = strings.GetValue(index)
             Dim eq As Integer = stringValue.IndexOf("=", 0)
-            If Not stringValue.Substring(eq + 1).Trim = kvp.Value.Trim OrElse stringValue.StartsWith("#") Then
+            If Not stringValue.Substring(eq + 1).Trim = kvp.Value.Trim OrElse stringValue.TrimStart.StartsWith("#") Then
                 strings.SetValue($"{key}={kvp.Value.Trim}", index)
                 flagUpd = True
             End If

@@ -66,7 +66,7 @@ Partial Module Cross_platform
                 End If
             End If
             pkState.ProtectState = xblock.Element("protect")?.Element("state")
-            pkState.ProtectState = pkState.ProtectState.Trim
+            pkState.ProtectState = pkState.ProtectState?.Trim
             If Not String.IsNullOrWhiteSpace(pkState.ProtectState) Then
                 ' TrimEnd removes every trailing dot, so "x.." becomes "x".
                 If pkState.ProtectState.EndsWith(".") Then
@@ -404,10 +404,11 @@ Partial Module Cross_platform
             If ex.Status = WebExceptionStatus.ProtocolError Then
                 If DirectCast(ex.Response, HttpWebResponse).StatusCode = HttpStatusCode.Unauthorized OrElse DirectCast(ex.Response, HttpWebResponse).StatusCode = HttpStatusCode.Forbidden Then
                     ' On 401 or 403 without credentials, the request is retried once with the
-                    ' fixed account. The retry has a non-empty userName, so a second refusal
-                    ' logs the instructions and throws instead of recursing again.
-                    If userName = "" Then
-                        Return GetSysInfoZip(ms, "<KSERVER_USER>", "<KSERVER_PASSWORD>")
+                    ' sysinfo account from the settings, when one is set. The retry has a non-empty
+                    ' userName, so a second refusal logs the instructions and throws instead of
+                    ' recursing again.
+                    If userName = "" AndAlso _SysInfoUser <> "" Then
+                        Return GetSysInfoZip(ms, _SysInfoUser, _SysInfoPassword)
                     End If
                     AddToLog("ВНИМАНИЕ! Не удалось проверить работоспособность системы Кодекс|Техэксперт из-за установленной авторизации на виртуальном каталоге sysinfo. Для того чтобы эта ошибка не повторялась, проделайте следующие действия:" & vbCrLf &
                              "- зайдите на страницу администрирования системы: " & _Settings.KServerURL & "/admin;" & vbCrLf &

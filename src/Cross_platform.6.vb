@@ -18,8 +18,9 @@ Partial Module Cross_platform
 
     ''' <summary>
     ''' Returns "" on success with the body in resultXML, otherwise an error text. On 401/403 it
-    ''' retries once with the fixed credentials; a second refusal or a connection failure throws,
-    ''' because exceptions thrown inside this Catch are not handled by the Catch below.
+    ''' retries once with the sysinfo account from the settings, when one is set; a further refusal
+    ''' or a connection failure throws, because exceptions thrown inside this Catch are not handled
+    ''' by the Catch below.
     ''' </summary>
     Private Function GetSysInfoXML(ByRef resultXML As String, Optional userName As String = "", Optional password As String = "") As String
         Try
@@ -38,8 +39,8 @@ Partial Module Cross_platform
             ElseIf ex.Status = WebExceptionStatus.ProtocolError Then
                 If DirectCast(ex.Response, HttpWebResponse).StatusCode = HttpStatusCode.Unauthorized OrElse
                    DirectCast(ex.Response, HttpWebResponse).StatusCode = HttpStatusCode.Forbidden Then
-                    If userName = "" Then
-                        Return GetSysInfoXML(resultXML, "<USER_NAME>", "<PASSWORD>")
+                    If userName = "" AndAlso _SysInfoUser <> "" Then
+                        Return GetSysInfoXML(resultXML, _SysInfoUser, _SysInfoPassword)
                     Else
                         AddToLog("ВНИМАНИЕ! Не удалось проверить работоспособность системы Кодекс/Техэксперт из-за установленной авторизации на виртуальном каталоге sysinfo. Для того чтобы эта ошибка не повторялась, проделайте следующие действия:" & vbNewLine &
                                  "- зайдите на страницу администрирования системы: " & _Settings.KServerURL & "/admin;" & vbNewLine &
@@ -81,8 +82,8 @@ Partial Module Cross_platform
             ElseIf ex.Status = WebExceptionStatus.ProtocolError Then
                 If DirectCast(ex.Response, HttpWebResponse).StatusCode = HttpStatusCode.Unauthorized OrElse
                    DirectCast(ex.Response, HttpWebResponse).StatusCode = HttpStatusCode.Forbidden Then
-                    If userName = "" Then
-                        Return GetSysInfoHTML(pkState, "<USER_NAME>", "<PASSWORD>")
+                    If userName = "" AndAlso _SysInfoUser <> "" Then
+                        Return GetSysInfoHTML(pkState, _SysInfoUser, _SysInfoPassword)
                     Else
                         pkState.HtmlErr = "Не удалось сформировать (авторизация)"
                         Return ""
@@ -277,6 +278,9 @@ Partial Module Cross_platform
 
             DownloadStarted()
             Using response As HttpWebResponse = DirectCast(NewRequest(CombineUri(_URIBase, tom.FileName), localLen, _UserNameToBase, _PasswordToBase, True, 100000).GetResponse, HttpWebResponse)
+                ' A server that ignores the range sends the whole file, which then replaces the
+                ' partial one.
+                If response.StatusCode <> HttpStatusCode.PartialContent Then localLen = 0
                 Dim bytesRead As Integer = 0
                 ' An upper bound of 65536 gives a 65,537-byte buffer.
                 Dim buffer As Byte() = New Byte(65536) {}
@@ -290,6 +294,7 @@ Partial Module Cross_platform
                     ' limit.
                     If bytesRead <= 0 Then
                         DownloadStopped()
+                        response.Close()
                         ReDownload(0, "NullData", tom, destPath, isDB)
                         Exit Sub
                     End If 'bytesRead <= 0

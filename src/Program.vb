@@ -25,6 +25,7 @@ Module Program
     End Enum
 
     Private ReadOnly _jsonOptions As New JsonSerializerOptions With {.PropertyNameCaseInsensitive = True}
+    Friend _SysInfoUser, _SysInfoPassword As String
 
     Sub Main(args As String())
         _defaultCulture = Thread.CurrentThread.CurrentCulture
@@ -92,6 +93,8 @@ Module Program
             .KServerURL = value("kServerURL")
             If .KServerURL = "" AndAlso .PathToPK <> "" Then .KServerURL = GetKServerURL(.PathToPK)
             _KServerPass = value("kServerPass")
+            _SysInfoUser = value("sysinfoUser")
+            _SysInfoPassword = value("sysinfoPassword")
             .ProxyAuto = value("proxyAuto") <> "" AndAlso CBool(value("proxyAuto"))
             .ProxyServer = value("proxyServer")
             .ProxyUser = value("proxyUser")

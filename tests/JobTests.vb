@@ -42,7 +42,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J3_ReportSendsHealthAndOrsArchive()
+    Public Sub J3_ReportSendsHealthAndOrsArchiveAndTheSysinfoAccountOnlyFromTheSettings()
         Using s As New Stands
             s.SrvData = "siDate = 01.01.2020"
             Assert.Equal(0, s.Run("report"))
@@ -55,6 +55,22 @@ Public Class JobTests
             End Using
             Assert.Contains("ВНИМАНИЕ! Не удалось проверить работоспособность системы.", s.Log)
             Assert.Contains("siDate = 01.01.2020", File.ReadAllText(_pathSrvData))
+
+            Dim sent As New List(Of String)
+            s.Settings("kServerURL") = s.Fake(Function(c)
+                                                  If c.Request.Url.AbsolutePath = "/serverstatus" Then Return "3"
+                                                  sent.Add(c.Request.Headers("Authorization"))
+                                                  c.Response.StatusCode = 401
+                                                  c.Response.AddHeader("WWW-Authenticate", "Basic")
+                                                  Return ""
+                                              End Function)
+            s.Run("report")
+            Assert.Contains("из-за установленной авторизации на виртуальном каталоге sysinfo", s.Log)
+            Assert.Equal({Nothing}, sent.ToArray)
+            s.Settings("sysinfoUser") = "admin"
+            s.Settings("sysinfoPassword") = "pw"
+            s.Run("report")
+            Assert.Equal("Basic YWRtaW46cHc=", sent.Last)
         End Using
     End Sub
 

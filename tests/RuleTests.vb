@@ -95,7 +95,7 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub Download_ChecksTheHeaderAndSwitchesTheFileServer()
+    Public Sub Download_ChecksTheHeaderSwitchesTheFileServerAndRestartsWhenTheRangeIsIgnored()
         Using s As New Stands(False)
             Dim target As String = s.BaseFile("DOCS0001.DAT")
             Dim tom As New DatabaseVolume With {.FileName = "DOCS0001.DAT", .UpdateName = "8513", .FileSource = "17136", .DownloadMirror = "2026-12-01"}
@@ -122,11 +122,17 @@ Public Class RuleTests
             Assert.Equal("Нет связи ни с одним из раздающих обновление серверов.", ex.Message)
             Assert.Contains("При запросе файла NOTDB.DAT получено несоответствующее содержимое", File.ReadAllText(_logFile))
             Assert.False(File.Exists(s.BaseFile("NOTDB.DAT")))
+
+            File.WriteAllBytes(target, s.Volume("DOCS0001.DAT").Take(5000).ToArray)
+            _URIBase = s.Fake(Function(c) Text.Encoding.UTF8.GetString(s.Volume("DOCS0001.DAT"))) & "/db/"
+            _connCtrl = New ConnectControl
+            Download(tom, target, True)
+            Assert.Equal(s.Volume("DOCS0001.DAT"), File.ReadAllBytes(target))
         End Using
     End Sub
 
     <Fact>
-    Public Sub HealthControl_EndsOutsideState3AndRejectsAReportWithoutRoot()
+    Public Sub HealthControl_EndsOutsideState3RejectsAReportWithoutRootAndReadsOneWithoutProtect()
         Using s As New Stands
             KServerStop(s.KServerUrl)
             Thread.Sleep(1500)
@@ -136,6 +142,12 @@ Public Class RuleTests
             _Settings.KServerURL = s.Fake(Function(c) If(c.Request.Url.AbsolutePath = "/serverstatus", "3", "<other/>"))
             Assert.Equal("Не удалось сформировать", HealthControl("", "", 0))
             Assert.Contains("""SInfoErr"":""\u041E\u0442\u0447\u0451\u0442 \u043D\u0435 \u0440\u0430\u0437\u043E\u0431\u0440\u0430\u043D""", s.Received("health.json"))
+
+            _Settings.KServerURL = s.Fake(Function(c) If(c.Request.Url.AbsolutePath = "/serverstatus", "3",
+                "<report><block name=""registration""/><block name=""products""><product code=""100"" name=""Docs""/></block></report>"))
+            HealthControl("", "", 0)
+            Assert.Contains("""SInfoErr"":"""",", s.Received("health.json"))
+            Assert.Contains("""Products"":[{""Id"":""100""", s.Received("health.json"))
         End Using
     End Sub
 
@@ -195,7 +207,7 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub Ini_CommentedKeyRewrittenMissingKeyLeftFirstDuplicateKept()
+    Public Sub Ini_CommentedKeyRewrittenMissingKeyLeftFirstDuplicateKeptAddMatchesTheWholeKey()
         Using s As New Stands(False)
             File.WriteAllText(_pathSrvData, $"#useDate = 01.01.2020{vbLf}siDate = ")
             _Settings.UseDate = Date.Today.AddDays(-1)
@@ -205,6 +217,10 @@ Public Class RuleTests
             File.WriteAllText(_pathSrvData, $"useCount = 5{vbLf}useCount = 7{vbLf}useDate = ")
             Assert.Equal("5", GetIniDictionary(_pathSrvData)("useCount"))
             Assert.False(GetIniDictionary(_pathSrvData).ContainsKey("useDate"))
+
+            File.WriteAllText(_pathSrvData, "useCounter = 5")
+            IniAdd(_pathSrvData, "useCount", "1")
+            Assert.Equal("1", GetIniDictionary(_pathSrvData)("useCount"))
         End Using
     End Sub
 
