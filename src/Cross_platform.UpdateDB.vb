@@ -133,7 +133,7 @@ Partial Module Cross_platform
             AnalysisDB((From t As DatabaseVolume In lstToms Where Not t.IsUpdated).ToList, _Settings.PathToBase, False, True, False)
         End If
         ' The result stays NoUpd unless some volume needs downloading.
-        Dim iRPlace As ListiРlace = ListiРlace.NoUpd
+        Dim resultCode As UpdateResult = UpdateResult.NoUpd
         Dim listIrrelFiles As List(Of String) = New List(Of String)
 
         If _Settings.CleanBaseFolder Then
@@ -185,7 +185,7 @@ Partial Module Cross_platform
                     If (diskInfo.AvailableFreeSpace + totalBytesOldBase - _totalBytes) < 0 Then
                         AddToLog($"ВНИМАНИЕ! На диске {diskInfo.Name} свободно {diskInfo.AvailableFreeSpace \ 1024:N0} КБ. Будет освобождено после удаления старых файлов {totalBytesOldBase \ 1024:N0} КБ. Требуется дополнительно {(_totalBytes - diskInfo.AvailableFreeSpace - totalBytesOldBase) \ 1024:N0} КБ.", True, True, True)
                         _hasError = True
-                        iRPlace = ListiРlace.NotEnoughSpace
+                        resultCode = UpdateResult.NotEnoughSpace
                     End If
                 End If
             Catch ex As Exception
@@ -254,11 +254,11 @@ Partial Module Cross_platform
             SessionEnd(_Settings.URL)
             If _hasError Then
                 ' NotEnoughSpace is kept and not replaced by notAllDownloaded.
-                If iRPlace <> ListiРlace.NotEnoughSpace Then iRPlace = ListiРlace.notAllDownloaded
+                If resultCode <> UpdateResult.NotEnoughSpace Then resultCode = UpdateResult.notAllDownloaded
             Else
-                iRPlace = ListiРlace.Moving
+                resultCode = UpdateResult.Moving
             End If
-            SendNotify(iRPlace, "", False)
+            SendNotify(resultCode, "", False)
         End If
 
         ' Moving from Temp waits until no download error is left.
@@ -285,22 +285,22 @@ Partial Module Cross_platform
                     Next
                     ' Succsess is set only after every temp volume is moved. The first failure
                     ' sets notMoving and sends a notification at once.
-                    iRPlace = ListiРlace.Succsess
+                    resultCode = UpdateResult.Succsess
                 Catch ex As Exception When Not TypeOf ex Is OperationCanceledException
                     AddToLog("ВНИМАНИЕ! Не удалось переместить новые тома в рабочую папку. " & ex.Message, True, True, True)
-                    iRPlace = ListiРlace.notMoving
-                    SendNotify(iRPlace, "", False)
+                    resultCode = UpdateResult.notMoving
+                    SendNotify(resultCode, "", False)
                 End Try
             End If
-        ElseIf iRPlace = ListiРlace.Moving Then
-            iRPlace = ListiРlace.Succsess
+        ElseIf resultCode = UpdateResult.Moving Then
+            resultCode = UpdateResult.Succsess
         End If
-        If iRPlace = ListiРlace.Succsess Then
+        If resultCode = UpdateResult.Succsess Then
             CyledexStop_withTryCatch()
             ClearOperUpdCache()
         End If
         ' Registration runs only when nothing was needed or the move succeeded.
-        If iRPlace = ListiРlace.NoUpd OrElse iRPlace = ListiРlace.Succsess Then
+        If resultCode = UpdateResult.NoUpd OrElse resultCode = UpdateResult.Succsess Then
             ToDoUpdReg()
         End If
         ' The start call is reached on every path that does not throw.
@@ -308,25 +308,25 @@ Partial Module Cross_platform
         Dim URLSettingsLogs As String = ""
         If Not String.IsNullOrWhiteSpace(_Settings.KServerURL) Then
             Sleep(3)
-            URLSettingsLogs = HealthControl(AsrpLogin, AsrpPswd, iRPlace, HealthCtrMailRecipient, HealthCtrMailCopy, HealthCtrMailBcc)
+            URLSettingsLogs = HealthControl(AsrpLogin, AsrpPswd, resultCode, HealthCtrMailRecipient, HealthCtrMailCopy, HealthCtrMailBcc)
         End If
         ' The health report receives Succsess. Only the result text uses Successful.
-        If iRPlace = ListiРlace.Succsess Then
-            iRPlace = ListiРlace.Successful
+        If resultCode = UpdateResult.Succsess Then
+            resultCode = UpdateResult.Successful
         End If
-        Select Case iRPlace
-            Case ListiРlace.NoUpd
+        Select Case resultCode
+            Case UpdateResult.NoUpd
                 _resultMsg = "Результат: Все тома актуальны, обновление не требуется."
-            Case ListiРlace.Successful
+            Case UpdateResult.Successful
                 _resultMsg = "Результат: Обновление завершено успешно."
-            Case ListiРlace.notAllDownloaded
+            Case UpdateResult.notAllDownloaded
                 _resultMsg = "Результат: Не удалось скачать все необходимые тома! Обратитесь к Вашему представителю для устранения данной проблемы."
-            Case ListiРlace.notMoving
+            Case UpdateResult.notMoving
                 _resultMsg = "Результат: Не удалось переместить новые тома в рабочую папку!"
-            Case ListiРlace.NotEnoughSpace
+            Case UpdateResult.NotEnoughSpace
                 _resultMsg = "Результат: Недостаточно места для обновления баз данных!"
         End Select
-        SendNotify(iRPlace, URLSettingsLogs, True)
+        SendNotify(resultCode, URLSettingsLogs, True)
         SendDetail()
     End Sub
 

@@ -14,7 +14,7 @@ Module Program
     ''' <summary>
     ''' Итог работы, который передаётся сервису. NoUpd = 0: обновление ещё не выполнялось.
     ''' </summary>
-    Friend Enum ListiРlace As Byte
+    Friend Enum UpdateResult As Byte
         NoUpd = 0
         Moving
         Succsess
@@ -53,7 +53,7 @@ Module Program
                 Case "report"
                     Dim asru As String = "", asrp As String = "", orsh As String = "", orsu As String = "", orsp As String = ""
                     GetReportAuth(asru, asrp, orsh, orsu, orsp)
-                    HealthControl(asru, asrp, ListiРlace.NoUpd, orsh, orsu, orsp)
+                    HealthControl(asru, asrp, UpdateResult.NoUpd, orsh, orsu, orsp)
                 Case Else
                     Console.WriteLine("Использование: BranoMex [update|check|report]")
             End Select
@@ -267,7 +267,7 @@ Module Program
     ''' Отчёт в АСРП отправляется не чаще раза в день и только после успешного обновления или без него.
     ''' </summary>
     Friend Function IsAllowedSI(resultCode As Byte) As Boolean
-        Return (resultCode = ListiРlace.NoUpd OrElse resultCode = ListiРlace.Succsess) AndAlso _Settings.SiDate.Date <> Date.Today
+        Return (resultCode = UpdateResult.NoUpd OrElse resultCode = UpdateResult.Succsess) AndAlso _Settings.SiDate.Date <> Date.Today
     End Function
 
     ''' <summary>
@@ -290,7 +290,7 @@ Module Program
         End Using
     End Function
 
-    Friend Sub SendNotify(code As ListiРlace, urlSettingsLogs As String, isFinal As Boolean)
+    Friend Sub SendNotify(code As UpdateResult, urlSettingsLogs As String, isFinal As Boolean)
         Try
             Using wc As New WebClient With {.Proxy = _proxy, .Encoding = Encoding.UTF8}
                 wc.UploadValues(New Uri(_Settings.URL & "/Client/Notify"), New NameValueCollection From {

@@ -154,11 +154,11 @@ Public Class RuleTests
     <Fact>
     Public Sub IsAllowedSI_OnlyForNoUpdOrSuccessOncePerDay()
         _Settings.SiDate = Date.Today.AddDays(-1)
-        Assert.True(IsAllowedSI(ListiРlace.NoUpd))
-        Assert.True(IsAllowedSI(ListiРlace.Succsess))
-        Assert.False(IsAllowedSI(ListiРlace.Moving))
+        Assert.True(IsAllowedSI(UpdateResult.NoUpd))
+        Assert.True(IsAllowedSI(UpdateResult.Succsess))
+        Assert.False(IsAllowedSI(UpdateResult.Moving))
         _Settings.SiDate = Date.Today
-        Assert.False(IsAllowedSI(ListiРlace.NoUpd))
+        Assert.False(IsAllowedSI(UpdateResult.NoUpd))
     End Sub
 
     <Fact>
