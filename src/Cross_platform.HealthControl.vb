@@ -131,10 +131,10 @@ Partial Module Cross_platform
     Friend Sub GetReportAuth(ByRef asru As String, ByRef asrp As String, ByRef orsh As String, ByRef orsu As String, ByRef orsp As String)
         Dim WC As New WebClient With {.Proxy = _proxy, .Encoding = Encoding.UTF8}
         Using WC
-            Dim PostValues As New NameValueCollection
-            PostValues.Add("regNumber", _Settings.RegNumber)
+            Dim QueryValues As New NameValueCollection
+            QueryValues.Add("regNumber", _Settings.RegNumber)
             ' regNumber is sent in the query string of a GET request, not as a POST body.
-            WC.QueryString.Add(PostValues)
+            WC.QueryString.Add(QueryValues)
             Dim res = WC.DownloadString(New Uri($"{_Settings.URL}/Client/GetReportAuth"))
             ' An errMsg header means the server refused. The response body becomes the
             ' exception message.
@@ -183,7 +183,7 @@ Partial Module Cross_platform
 
         ' This must start empty so that the empty-report check below can tell that no report
         ' text came back. It has to hold the report XML before ReadSysInfoXML parses it.
-        Dim strSIpathSI As String = ""
+        Dim sysInfoXml As String = ""
         Dim pkState As New PKState With {
             .State = KServerGetSimpleState(_Settings.KServerURL),
             .RegNumber = _Settings.RegNumber,
@@ -210,7 +210,7 @@ Partial Module Cross_platform
         Try
             ' An empty string from GetSysInfoXML means success. An exception is not retried:
             ' the state is reported and the message is returned straight away.
-            pkState.SInfoErr = GetSysInfoXML(strSIpathSI, "", "")
+            pkState.SInfoErr = GetSysInfoXML(sysInfoXml, "", "")
         Catch ex As Exception
             HealthReport(pkState)
             Return ex.Message
@@ -223,7 +223,7 @@ Partial Module Cross_platform
                 'Ждём минуту
                 Sleep(60)
 
-                pkState.SInfoErr = GetSysInfoXML(strSIpathSI, "", "")
+                pkState.SInfoErr = GetSysInfoXML(sysInfoXml, "", "")
                 If pkState.SInfoErr = "" Then
                     AddToLog("Повторный запрос к системе выполнен успешно.", True, True, True)
                 End If
@@ -239,7 +239,7 @@ Partial Module Cross_platform
                 'Ждём две минуты
                 Sleep(120)
 
-                pkState.SInfoErr = GetSysInfoXML(strSIpathSI, "", "")
+                pkState.SInfoErr = GetSysInfoXML(sysInfoXml, "", "")
                 If pkState.SInfoErr = "" Then
                     AddToLog("Повторный запрос к системе выполнен успешно.", True, True, True)
                 End If
@@ -255,7 +255,7 @@ Partial Module Cross_platform
                 'Ждём три минуты. Итого: Отчёт не сгенерировался на на 6 минут!!!
                 Sleep(180)
 
-                pkState.SInfoErr = GetSysInfoXML(strSIpathSI, "", "")
+                pkState.SInfoErr = GetSysInfoXML(sysInfoXml, "", "")
                 If pkState.SInfoErr = "" Then
                     AddToLog("Повторный запрос к системе выполнен успешно.", True, True, True)
                 End If
@@ -270,7 +270,7 @@ Partial Module Cross_platform
             AddToLog($"ВНИМАНИЕ! Не удалось проверить работоспособность системы Кодекс/Техэксперт - {DotToEnd(pkState.SInfoErr).ToLower} Обратитесь в тех. поддержку.",
                                   True, True, True)
             Return "Не удалось сформировать"
-        ElseIf String.IsNullOrWhiteSpace(strSIpathSI) Then
+        ElseIf String.IsNullOrWhiteSpace(sysInfoXml) Then
             pkState.SInfoErr = "Получен пустой отчёт"
             HealthReport(pkState)
             AddToLog($"ВНИМАНИЕ! Не удалось проверить работоспособность системы Кодекс/Техэксперт - {DotToEnd(pkState.SInfoErr).ToLower} Обратитесь в тех. поддержку.",
@@ -280,7 +280,7 @@ Partial Module Cross_platform
 
         'Анализ отчёта
         Try
-            ReadSysInfoXML(pkState, strSIpathSI)
+            ReadSysInfoXML(pkState, sysInfoXml)
         Catch ex As Exception
             pkState.SInfoErr = "Отчёт не разобран"
             HealthReport(pkState)

@@ -110,25 +110,25 @@ Partial Module Cross_platform
         ' The header uses the bare boundary; body delimiters need the "--" prefix, and the closing
         ' one a trailing "--" as well.
         boundary = "--" & boundary
-        Dim preg As New StringBuilder
-        preg.AppendLine(boundary)
-        preg.AppendLine("Content-Disposition: form-data; name='login'")
-        preg.AppendLine()
-        preg.AppendLine(asru)
-        preg.AppendLine(boundary)
-        preg.AppendLine("Content-Disposition: form-data; name='password'")
-        preg.AppendLine()
-        preg.AppendLine(asrp)
-        preg.AppendLine(boundary)
-        preg.AppendLine("Content-Disposition: form-data; name='specialistId'")
-        preg.AppendLine()
-        preg.AppendLine("undefined")
-        preg.AppendLine(boundary)
-        preg.AppendLine("Content-Disposition: form-data; name='reports[]'; filename='report'")
-        preg.AppendLine("Content-Type: application/x-zip-compressed")
-        preg.AppendLine()
+        Dim bodyStart As New StringBuilder
+        bodyStart.AppendLine(boundary)
+        bodyStart.AppendLine("Content-Disposition: form-data; name='login'")
+        bodyStart.AppendLine()
+        bodyStart.AppendLine(asru)
+        bodyStart.AppendLine(boundary)
+        bodyStart.AppendLine("Content-Disposition: form-data; name='password'")
+        bodyStart.AppendLine()
+        bodyStart.AppendLine(asrp)
+        bodyStart.AppendLine(boundary)
+        bodyStart.AppendLine("Content-Disposition: form-data; name='specialistId'")
+        bodyStart.AppendLine()
+        bodyStart.AppendLine("undefined")
+        bodyStart.AppendLine(boundary)
+        bodyStart.AppendLine("Content-Disposition: form-data; name='reports[]'; filename='report'")
+        bodyStart.AppendLine("Content-Type: application/x-zip-compressed")
+        bodyStart.AppendLine()
         Using stream As Stream = request.GetRequestStream
-            stream.Write(UTF8.GetBytes(preg.ToString), 0, UTF8.GetByteCount(preg.ToString))
+            stream.Write(UTF8.GetBytes(bodyStart.ToString), 0, UTF8.GetByteCount(bodyStart.ToString))
             ms.WriteTo(stream)
             ' ms is disposed here, so the caller cannot reuse it after this call, unlike in
             ' UploadToORS and UploadFile.
@@ -170,13 +170,13 @@ Partial Module Cross_platform
         request.KeepAlive = True
 
         boundary = "--" & boundary
-        Dim preg As New StringBuilder
-        preg.AppendLine(boundary)
-        preg.AppendLine($"Content-Disposition: form-data; name=file; filename=report_{regNumber}.zip")
-        preg.AppendLine("Content-Type: application/x-zip-compressed")
-        preg.AppendLine()
+        Dim bodyStart As New StringBuilder
+        bodyStart.AppendLine(boundary)
+        bodyStart.AppendLine($"Content-Disposition: form-data; name=file; filename=report_{regNumber}.zip")
+        bodyStart.AppendLine("Content-Type: application/x-zip-compressed")
+        bodyStart.AppendLine()
         Using stream As Stream = request.GetRequestStream
-            stream.Write(UTF8.GetBytes(preg.ToString), 0, UTF8.GetByteCount(preg.ToString))
+            stream.Write(UTF8.GetBytes(bodyStart.ToString), 0, UTF8.GetByteCount(bodyStart.ToString))
             ms.WriteTo(stream)
             Dim footer As Byte() = UTF8.GetBytes(Environment.NewLine & boundary & "--" & Environment.NewLine)
             stream.Write(footer, 0, footer.Length)
@@ -189,27 +189,27 @@ Partial Module Cross_platform
         Return res
     End Function
 
-    Private Function UploadFile(ms As MemoryStream, host As String, orsu As String, orsp As String, id As String) As String
+    Private Function UploadFile(ms As MemoryStream, host As String, userName As String, password As String, id As String) As String
         Dim res As String = ""
         Dim boundary As String = String.Format("{0:N}", Guid.NewGuid())
-        Dim request As HttpWebRequest = NewRequest(host, 0, orsu, orsp, True, 900000)
+        Dim request As HttpWebRequest = NewRequest(host, 0, userName, password, True, 900000)
         request.Method = "POST"
         request.ContentType = "multipart/form-data; boundary=" & boundary
         request.KeepAlive = True
 
         boundary = "--" & boundary
-        Dim preg As New StringBuilder
-        preg.AppendLine(boundary)
-        preg.AppendLine($"Content-Disposition: form-data; name=id")
-        preg.AppendLine()
-        preg.AppendLine(id)
-        preg.AppendLine(boundary)
+        Dim bodyStart As New StringBuilder
+        bodyStart.AppendLine(boundary)
+        bodyStart.AppendLine($"Content-Disposition: form-data; name=id")
+        bodyStart.AppendLine()
+        bodyStart.AppendLine(id)
+        bodyStart.AppendLine(boundary)
         ' The file part's filename is the "--"-prefixed delimiter string itself.
-        preg.AppendLine($"Content-Disposition: form-data; name=file; filename={boundary}")
-        preg.AppendLine("Content-Type: application/x-zip-compressed")
-        preg.AppendLine()
+        bodyStart.AppendLine($"Content-Disposition: form-data; name=file; filename={boundary}")
+        bodyStart.AppendLine("Content-Type: application/x-zip-compressed")
+        bodyStart.AppendLine()
         Using stream As Stream = request.GetRequestStream
-            stream.Write(UTF8.GetBytes(preg.ToString), 0, UTF8.GetByteCount(preg.ToString))
+            stream.Write(UTF8.GetBytes(bodyStart.ToString), 0, UTF8.GetByteCount(bodyStart.ToString))
             ms.WriteTo(stream)
             Dim footer As Byte() = UTF8.GetBytes(Environment.NewLine & boundary & "--" & Environment.NewLine)
             stream.Write(footer, 0, footer.Length)

@@ -10,9 +10,9 @@ Partial Module Cross_platform
         Dim netV As Boolean = False 'Определяет режим синхронизации: со всеми физическими томами будет запрошена только актуальная версия, без передачи содержимого
         Dim AsrpLogin As String = ""
         Dim AsrpPswd As String = ""
-        Dim HealthCtrMailRecipient As String = ""
-        Dim HealthCtrMailCopy As String = ""
-        Dim HealthCtrMailBcc As String = ""
+        Dim OrsHost As String = ""
+        Dim OrsLogin As String = ""
+        Dim OrsPswd As String = ""
         Dim productsJSON As String = ""
         Dim res As String = ""
         Dim updDate As String = ""
@@ -45,9 +45,9 @@ Partial Module Cross_platform
             If String.IsNullOrWhiteSpace(AsrpLogin) OrElse String.IsNullOrWhiteSpace(AsrpPswd) Then
                 AddToLog("ВНИМАНИЕ! Не удалось получить учётные данные АСРП.", True, True, True)
             End If
-            If Not IsNothing(Webclient.ResponseHeaders("orsh")) Then HealthCtrMailRecipient = Webclient.ResponseHeaders("orsh")
-            If Not IsNothing(Webclient.ResponseHeaders("orsu")) Then HealthCtrMailCopy = Webclient.ResponseHeaders("orsu")
-            If Not IsNothing(Webclient.ResponseHeaders("orsp")) Then HealthCtrMailBcc = Webclient.ResponseHeaders("orsp")
+            If Not IsNothing(Webclient.ResponseHeaders("orsh")) Then OrsHost = Webclient.ResponseHeaders("orsh")
+            If Not IsNothing(Webclient.ResponseHeaders("orsu")) Then OrsLogin = Webclient.ResponseHeaders("orsu")
+            If Not IsNothing(Webclient.ResponseHeaders("orsp")) Then OrsPswd = Webclient.ResponseHeaders("orsp")
             _distrID = String.Empty
             If Not IsNothing(Webclient.ResponseHeaders("did")) Then _distrID = Webclient.ResponseHeaders("did")
             ' An empty distributor id aborts the whole update.
@@ -58,7 +58,7 @@ Partial Module Cross_platform
             ' volume is touched, so the stop and start calls below are never reached.
             If Not IsNothing(Webclient.ResponseHeaders("day")) Then
                 AddToLog("Получение обновлений будет доступно позже.", True, True, True)
-                If Not String.IsNullOrWhiteSpace(_Settings.KServerURL) Then HealthControl(AsrpLogin, AsrpPswd, 0, HealthCtrMailRecipient, HealthCtrMailCopy, HealthCtrMailBcc)
+                If Not String.IsNullOrWhiteSpace(_Settings.KServerURL) Then HealthControl(AsrpLogin, AsrpPswd, 0, OrsHost, OrsLogin, OrsPswd)
                 _resultMsg = String.Format("Результат: Получение обновлений в автоматическом режиме будет доступно с {0} числа.", Webclient.ResponseHeaders("day"))
                 Exit Sub
             End If
@@ -117,11 +117,11 @@ Partial Module Cross_platform
                 Try
                     ' Any Temp file whose name matches no volume (case-insensitive) is deleted.
                     ' Errors are only logged, so a locked file does not stop the update.
-                    For Each lstiFile As String In Directory.GetFiles(_Settings.PathToTemp, "*.*", SearchOption.TopDirectoryOnly)
-                        Dim tempFileName As String = New FileInfo(lstiFile).Name
+                    For Each tempFile As String In Directory.GetFiles(_Settings.PathToTemp, "*.*", SearchOption.TopDirectoryOnly)
+                        Dim tempFileName As String = New FileInfo(tempFile).Name
                         If (From t As DatabaseVolume In lstToms Where t.FileName.ToUpper = tempFileName.ToUpper).Any Then
                         Else
-                            File.Delete(lstiFile)
+                            File.Delete(tempFile)
                         End If
                     Next
                 Catch ex As Exception
@@ -308,7 +308,7 @@ Partial Module Cross_platform
         Dim URLSettingsLogs As String = ""
         If Not String.IsNullOrWhiteSpace(_Settings.KServerURL) Then
             Sleep(3)
-            URLSettingsLogs = HealthControl(AsrpLogin, AsrpPswd, resultCode, HealthCtrMailRecipient, HealthCtrMailCopy, HealthCtrMailBcc)
+            URLSettingsLogs = HealthControl(AsrpLogin, AsrpPswd, resultCode, OrsHost, OrsLogin, OrsPswd)
         End If
         ' The health report receives Succsess. Only the result text uses Successful.
         If resultCode = UpdateResult.Succsess Then
