@@ -14,7 +14,7 @@ Imports BranoMex.JSONClasses
 
 Partial Module Cross_platform
 
-    Private Function GetAvailableSpace(targetPath As Object) As Integer?
+    Private Function GetAvailableSpace(targetPath As String) As Integer?
         Try
             ' Empty, null and non-local paths, and any exception from DriveInfo, all give Nothing
             ' rather than a size.

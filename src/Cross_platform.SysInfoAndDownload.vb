@@ -282,8 +282,8 @@ Partial Module Cross_platform
                 ' partial one.
                 If response.StatusCode <> HttpStatusCode.PartialContent Then localLen = 0
                 Dim bytesRead As Integer = 0
-                ' An upper bound of 65536 gives a 65,537-byte buffer.
-                Dim buffer As Byte() = New Byte(65536) {}
+                ' An upper bound of _bufferSize (65536) gives a 65,537-byte buffer.
+                Dim buffer As Byte() = New Byte(_bufferSize) {}
                 Dim flMode As FileMode
                 If _isGUI Then
                     GUIUpdate(New ProgressData With {.ProgressAmount = 0, .ProgressFileName = tom.FileName, .ProgressState = "Coping", .ResidueBytes = _totalBytes - _totalDownloaded})
@@ -335,7 +335,7 @@ Partial Module Cross_platform
 
                     ' Existing bytes are kept and new data is appended after localLen; a fresh
                     ' download truncates any old file.
-                    flMode = CType(IIf(localLen > 0, FileMode.Append, FileMode.Create), FileMode)
+                    flMode = If(localLen > 0, FileMode.Append, FileMode.Create)
                     Using fs As New FileStream(destPath, flMode, FileAccess.Write, FileShare.ReadWrite)
                         Dim s As Decimal 'Скорость в байтах за секунду,
                         Dim residueBytes As Long 'остатки недокачанных байтов.
@@ -567,7 +567,7 @@ Partial Module Cross_platform
                     AddToLog("Продолжаем.", True, True, True)
                 End If 'disconnectsSequentially = 9
             End Try
-            disconnectsSequentially += CByte(1)
+            disconnectsSequentially += 1
         Loop While disconnectsSequentially < 10
     End Sub 'ChangeDBServer
 

@@ -58,7 +58,7 @@ Partial Module Cross_platform
             ' volume is touched, so the stop and start calls below are never reached.
             If Not IsNothing(Webclient.ResponseHeaders("day")) Then
                 AddToLog("Получение обновлений будет доступно позже.", True, True, True)
-                If Not String.IsNullOrWhiteSpace(_Settings.KServerURL) Then HealthControl(AsrpLogin, AsrpPswd, 0, OrsHost, OrsLogin, OrsPswd)
+                If Not String.IsNullOrWhiteSpace(_Settings.KServerURL) Then HealthControl(AsrpLogin, AsrpPswd, UpdateResult.NoUpd, OrsHost, OrsLogin, OrsPswd)
                 _resultMsg = String.Format("Результат: Получение обновлений в автоматическом режиме будет доступно с {0} числа.", Webclient.ResponseHeaders("day"))
                 Exit Sub
             End If
@@ -194,9 +194,8 @@ Partial Module Cross_platform
 
             If Not _hasError Then
                 'Создадим уникальный идентификатор сессии.
-                Dim uniqueKey As Guid = Guid.NewGuid()
                 ' A new session id is created for each download run.
-                _strGUID = uniqueKey.ToString()
+                _strGUID = Guid.NewGuid().ToString()
                 If Not GetFileServer(False, False) Then
                     Throw New OperationCanceledException("В данный момент отсутствуют серверы, с которых можно скачать обновление.")
                 End If
