@@ -7,7 +7,7 @@ Imports Xunit
 Public Class JobTests
 
     <Fact>
-    Public Sub J1_UpdateDownloadsEveryVolumeThenFindsThemCurrent()
+    Public Sub UpdateDownloadsEveryVolumeThenFindsThemCurrent()
         Using s As New Stands
             Assert.Equal(0, s.Run("update"))
             For Each name As String In {"ANNUAL01.DAT", "DOCS0001.DAT", "DOCS0002.DAT"}
@@ -25,7 +25,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J2_CheckFindsTheChangedVolume()
+    Public Sub CheckFindsTheChangedVolume()
         Using s As New Stands(False)
             For Each name As String In {"ANNUAL01.DAT", "DOCS0001.DAT"}
                 File.WriteAllBytes(s.BaseFile(name), s.Volume(name))
@@ -42,7 +42,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J3_ReportSendsHealthAndOrsArchiveAndTheSysinfoAccountOnlyFromTheSettings()
+    Public Sub ReportSendsHealthAndOrsArchiveAndTheSysinfoAccountOnlyFromTheSettings()
         Using s As New Stands
             s.SrvData = "siDate = 01.01.2020"
             Assert.Equal(0, s.Run("report"))
@@ -75,7 +75,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J4_StopAllServersPutsTheOtherKServerIntoMaintenance()
+    Public Sub StopAllServersPutsTheOtherKServerIntoMaintenance()
         Using s As New Stands
             Dim other As String = s.Start("kserver", "secret")
             s.Settings("stopAllServers") = "True"
@@ -87,7 +87,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J5_LogsTaskUploadsTheFilesChangedSinceItsDate()
+    Public Sub LogsTaskUploadsTheFilesChangedSinceItsDate()
         Using s As New Stands(False)
             File.WriteAllText(Path.Combine(s.Root, "service", "tasks", "kslog.txt"), Date.Today.AddDays(-1).ToString("yyyy-MM-dd"))
             File.WriteAllText(Path.Combine(s.Root, "PK", "logs", "old.log"), "old")
@@ -101,7 +101,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J6_RegistrationTaskReplacesTheRegFile()
+    Public Sub RegistrationTaskReplacesTheRegFile()
         Using s As New Stands(False)
             File.WriteAllText(Path.Combine(s.Root, "service", "tasks", "654321.reg"), "new registration")
             s.Run()
@@ -113,7 +113,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J7_TheHundredAndFirstRunOfTheDayIsRefused()
+    Public Sub TheHundredAndFirstRunOfTheDayIsRefused()
         Using s As New Stands(False)
             s.SrvData = $"useDate = {Date.Today:dd.MM.yyyy}{vbLf}useCount = 100"
             Assert.Equal(1, s.Run("check"))
@@ -126,7 +126,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J8_SettingsRequireTheirKeysFindTheKServerAndUseTheProxy()
+    Public Sub SettingsRequireTheirKeysFindTheKServerAndUseTheProxy()
         Using s As New Stands(False)
             s.Settings.Remove("regNumber")
             Assert.Equal(1, s.Run("check"))
@@ -142,7 +142,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J9_CancelledDownloadKeepsThePartialVolumeAndTheNextRunResumesIt()
+    Public Sub CancelledDownloadKeepsThePartialVolumeAndTheNextRunResumesIt()
         Using s As New Stands(False)
             s.SetService("throttle", "40")
             Dim resumed As String = s.BaseFile("DOCS0001.DAT")
@@ -164,7 +164,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J10_LogGoesToTheFileAndItsTextToTheService()
+    Public Sub LogGoesToTheFileAndItsTextToTheService()
         Using s As New Stands(False)
             s.Run()
             Assert.Matches("^\d\d\.\d\d\.\d{4} \d\d:\d\d:\d\d Проверка задач\.", s.Log)
