@@ -137,7 +137,7 @@ Public Class JobTests
             s.Settings("proxyServer") = s.ServiceUrl
             s.Run("report")
             Assert.Equal(s.KServerUrl, _Settings.KServerURL)
-            Assert.Contains($"GET {s.Settings("url")}/Client/GetReportAuth", s.StandsOutput)
+            Assert.True(s.Printed($"GET {s.Settings("url")}/Client/GetReportAuth"), s.StandsOutput)
         End Using
     End Sub
 

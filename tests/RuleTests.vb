@@ -18,7 +18,7 @@ Public Class RuleTests
             File.WriteAllText(Path.Combine(temp, "junk.tmp"), "junk")
             Assert.Equal(0, s.Run())
             Assert.Contains("DOCS0001.DAT > загружен новый (докачано 12 КБ из 17 КБ)", s.Log)
-            Assert.Contains("/db/DOCS0001.DAT bytes=5000-", s.StandsOutput)
+            Assert.True(s.Printed("/db/DOCS0001.DAT bytes=5000-"), s.StandsOutput)
             Assert.Contains("DOCS0002.DAT > загружен новый (7 КБ)", s.Log)
             Assert.Contains("ANNUAL01.DAT > загружен новый (2 КБ)", s.Log)
             Assert.Empty(Directory.GetFiles(temp))

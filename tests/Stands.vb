@@ -107,6 +107,11 @@ Friend Class Stands
         End Get
     End Property
 
+    ''' <summary>Whether the stand-ins printed the text; their output arrives a moment after the request.</summary>
+    Friend Function Printed(text As String) As Boolean
+        Return SpinWait.SpinUntil(Function() StandsOutput.Contains(text), 5000)
+    End Function
+
     Friend Function Received(name As String) As String
         Dim f As String = Path.Combine(Root, "service", "received", name)
         Return If(File.Exists(f), File.ReadAllText(f), "")
