@@ -282,7 +282,7 @@ Partial Module Cross_platform
                 ' partial one.
                 If response.StatusCode <> HttpStatusCode.PartialContent Then localLen = 0
                 Dim bytesRead As Integer = 0
-                ' An upper bound of _bufferSize (65536) gives a 65,537-byte buffer.
+                ' An upper bound of 65536 gives a 65,537-byte buffer.
                 Dim buffer As Byte() = New Byte(_bufferSize) {}
                 Dim flMode As FileMode
                 If _isGUI Then
